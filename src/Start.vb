@@ -160,8 +160,8 @@ Public Class Start
     Private Sub DrawNumbers()
         Dim MyFont As New Font("Arial", 60, FontStyle.Bold)
         ' Back.png and Text.png must sit beside the executable.
-        Dim BR As New TextureBrush(New Bitmap(My.Application.Info.DirectoryPath & "\Back.png"))
-        Dim TB As New TextureBrush(New Bitmap(My.Application.Info.DirectoryPath & "\Text.png"))
+        Dim BR As New TextureBrush(New Bitmap(IO.Path.Combine(My.Application.Info.DirectoryPath, "Back.png")))
+        Dim TB As New TextureBrush(New Bitmap(IO.Path.Combine(My.Application.Info.DirectoryPath, "Text.png")))
         Dim SF As New StringFormat
         SF.Alignment = StringAlignment.Center
         For X As Byte = 0 To 59
