@@ -22,6 +22,7 @@ Public Class Start
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Moves the form to the bottom right of the primary working area, 30 pixels up, in place
         ' of CenterScreen.
+        Me.StartPosition = FormStartPosition.Manual
         Me.Location = New Point(Screen.PrimaryScreen.WorkingArea.Width - Me.Width, Screen.PrimaryScreen.WorkingArea.Height - Me.Height - 30)
         DrawNumbers()
         tmrOra.Interval = 40
