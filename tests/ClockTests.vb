@@ -42,19 +42,18 @@ Public Class JobTests
                 Threading.Thread.Sleep(20)
             Next
 
-            Dim back = New Bitmap(IO.Path.Combine(My.Application.Info.DirectoryPath, "Back.png")).GetPixel(0, 0).ToArgb()
-            Dim text = New Bitmap(IO.Path.Combine(My.Application.Info.DirectoryPath, "Text.png")).GetPixel(0, 0).ToArgb()
+            Dim colour = Function(name As String) New Bitmap(IO.Path.Combine(My.Application.Info.DirectoryPath, name)).GetPixel(0, 0).ToArgb()
+            Dim pixels = Function(image As Bitmap, left As Integer, top As Integer) (From x In Enumerable.Range(left, 100) From y In Enumerable.Range(top, 50) Select image.GetPixel(x, y).ToArgb()).ToList()
             Using shot As New Bitmap(clock.ClientSize.Width, clock.ClientSize.Height)
                 Using g = Graphics.FromImage(shot)
                     g.CopyFromScreen(clock.PointToScreen(Point.Empty), Point.Empty, shot.Size)
                 End Using
                 ' The top halves of the hour and minute tiles, as they stand on the screen.
                 For Each tile In {(Edge:=10, Shown:=Now.Hour), (Edge:=120, Shown:=Now.Minute)}
-                    Dim up As Bitmap = Field("NumbersUp").GetValue(clock)(tile.Shown)
-                    Dim pixels = (From x In Enumerable.Range(0, 100) From y In Enumerable.Range(0, 50) Select up.GetPixel(x, y).ToArgb()).ToList()
-                    Assert.Equal(pixels, From x In Enumerable.Range(0, 100) From y In Enumerable.Range(0, 50) Select shot.GetPixel(tile.Edge + x, 10 + y).ToArgb())
-                    Assert.Contains(back, pixels)
-                    Assert.Contains(text, pixels)
+                    Dim up = pixels(Field("NumbersUp").GetValue(clock)(tile.Shown), 0, 0)
+                    Assert.Equal(up, pixels(shot, tile.Edge, 10))
+                    Assert.Equal(colour("Back.png"), up(0))
+                    Assert.Contains(colour("Text.png"), up)
                 Next
             End Using
         End Using
