@@ -43,9 +43,9 @@ Public Class Start
             ' HOra runs from 50 down past 0 to -50. Above 0 the top half folds down, and below 0
             ' the bottom half folds out.
             If HOra > -50 Then
-                ' Zero counts as 24 so that 23 to 0 is a distance of 1. Example: 9 to 14 gives 5,
-                ' so each tick takes 25 off HOra.
-                Select Case Math.Abs(IIf(OraH = 0, 24, OraH) - IIf(TOraH = 0, 24, TOraH))
+                ' A current hour of 0 counts as 24 so that 23 to 0 is a distance of 1. Example: 9 to
+                ' 14 gives 5, so each tick takes 25 off HOra.
+                Select Case Math.Abs(OraH - IIf(TOraH = 0, 24, TOraH))
                     Case Is > 10
                         HOra -= 50
                     Case Is > 4
@@ -71,7 +71,7 @@ Public Class Start
             End If
         Else
             If HMin > -50 Then
-                Select Case Math.Abs(IIf(OraM = 0, 60, OraM) - IIf(TOraM = 0, 60, TOraM))
+                Select Case Math.Abs(OraM - IIf(TOraM = 0, 60, TOraM))
                     Case Is > 10
                         HMin -= 50
                     Case Is > 4

@@ -103,7 +103,7 @@ Public Class FlipRulesTests
                 For Each distance In {11, 10, 5, 4, 2, 1}
                     seen.Add((StepFor(distance), Flip(part.Tile, If(target > distance, target - distance, target + distance), part.Counter, part.Change)))
                 Next
-                seen.Add((StepFor(part.Full - target), Flip(part.Tile, 0, part.Counter, part.Change)))
+                seen.Add((StepFor(target), Flip(part.Tile, 0, part.Counter, part.Change)))
             Next
         Loop Until Now.Minute = started.Minute
         Assert.Equal(seen.Select(Function(s) s.Expected), seen.Select(Function(s) s.Taken))
