@@ -7,8 +7,8 @@ Public Class Start
     Private NumbersDown(59) As Bitmap
     Private OraH As Integer = 0
     Private OraM As Integer = 0
-    Private HOra As Integer
-    Private HMin As Integer
+    Private HOra As Integer = 50
+    Private HMin As Integer = 50
     Private OraChange As Boolean = False
     Private MinChange As Boolean = False
 #End Region
