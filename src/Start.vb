@@ -143,7 +143,9 @@ Public Class Start
                 End If
                 ' Pure black matches TransparencyKey, so this text shows through as see-through
                 ' lettering.
-                g.DrawString("Hour Blocks by DorriBex '08", New Font("Arial", 10, FontStyle.Bold), Brushes.Black, 30, 90)
+                Using MyFont As New Font("Arial", 10, FontStyle.Bold)
+                    g.DrawString("Hour Blocks by DorriBex '08", MyFont, Brushes.Black, 30, 90)
+                End Using
             End Using
             e.Graphics.DrawImage(bmp, 0, 0)
         End Using
