@@ -19,7 +19,7 @@ Public Class Start
 
 #Region "Main Form"
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub Start_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Moves the form to the bottom right of the primary working area, 30 pixels up, in place
         ' of CenterScreen.
         Me.StartPosition = FormStartPosition.Manual
