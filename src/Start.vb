@@ -173,7 +173,7 @@ Public Class Start
                     g.FillRectangle(BR, 0, 0, 100, 100)
                     ' The 140-wide layout box stays centred on x=50, so the text is not wrapped at
                     ' 60pt.
-                    g.DrawString(Format(X, "00").ToString, MyFont, TB, New Rectangle(-20, 5, 140, 95), SF)
+                    g.DrawString(Format(X, "00"), MyFont, TB, New Rectangle(-20, 5, 140, 95), SF)
                 End Using
                 ' Each tile is split into 100x50 halves. They are drawn at y=10 and y=61, leaving
                 ' a one-pixel seam.
